@@ -18,6 +18,9 @@ Public Class app_Core
     Me.mErrorLogPath = ErrorLogPath
     Me.mMyEventLog = New SWEventLogging("KiwiSyslogWebAccess", ErrorLogPath)
 
+    ' Initialize the error stack
+    Me.AppErrorStack = New Stack(255)
+
     ' Verify database paths
     If System.IO.File.Exists(Event_DBPath) = False Or System.IO.File.Exists(System_DBPath) = False Then
 
@@ -39,9 +42,6 @@ Public Class app_Core
       Catch ex As app_exception
         Throw ex
       End Try
-
-      ' Initialize the error stack
-      Me.AppErrorStack = New Stack(255)
 
       ' App core is ready
       Me.bInitialized = True
@@ -1778,43 +1778,43 @@ Public Class app_Core
           End If
           sb.Append(SafeCast(events.Rows(i)(2), events.Rows(i).IsNull(2), "string"))
           Select Case FIVO
-            Case filter_item.enumOperator.betwe
+            Case filter_item.enumOperator.opBetween
               sb.Append(" BETWEEN ")
               sb.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
               sb.Append(" AND ")
               sb.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(7), events.Rows(i).IsNull(7), "string"), FIET))
-            Case filter_item.enumOperator.eql
+            Case filter_item.enumOperator.opEqualTo
               sb.Append(" = ")
               sb.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.gt
+            Case filter_item.enumOperator.opGreaterThan
               sb.Append(" > ")
               sb.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.gtequal
+            Case filter_item.enumOperator.opGreaterThanOrEqualTo
               sb.Append(" >= ")
               sb.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.inside
+            Case filter_item.enumOperator.opInTheList
               sb.Append(" IN(")
               sb.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
               sb.Append(") ")
-            Case filter_item.enumOperator.lt
+            Case filter_item.enumOperator.opLessThan
               sb.Append(" < ")
               sb.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.ltequal
+            Case filter_item.enumOperator.opLessThanOrEqualTo
               sb.Append(" <= ")
               sb.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.Like
+            Case filter_item.enumOperator.opLike
               sb.Append(" LIKE ")
               sb.Append(Me.SQLiteDT(Me.SQLiteEscLike(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string")), FIET))
               sb.Append(" ESCAPE '\' ")
-            Case filter_item.enumOperator.IsNull
+            Case filter_item.enumOperator.opNull
               sb.Append(" IS NULL ")
           End Select
           sb.Append(") ")
 
           Select Case FILO
-            Case filter_item.enumLogicalOperator.andwith
+            Case filter_item.enumLogicalOperator.lgopAnd
               sb.Append("AND ")
-            Case filter_item.enumLogicalOperator.orwith
+            Case filter_item.enumLogicalOperator.lgopOr
               sb.Append("OR ")
           End Select
         Next
@@ -2437,43 +2437,43 @@ Public Class app_Core
           End If
           sb_filter2.Append(SafeCast(events.Rows(i)(2), events.Rows(i).IsNull(2), "string"))
           Select Case FIVO
-            Case filter_item.enumOperator.betwe
+            Case filter_item.enumOperator.opBetween
               sb_filter2.Append(" BETWEEN ")
               sb_filter2.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
               sb_filter2.Append(" AND ")
               sb_filter2.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(7), events.Rows(i).IsNull(7), "string"), FIET))
-            Case filter_item.enumOperator.eql
+            Case filter_item.enumOperator.opEqualTo
               sb_filter2.Append(" = ")
               sb_filter2.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.gt
+            Case filter_item.enumOperator.opGreaterThan
               sb_filter2.Append(" > ")
               sb_filter2.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.gtequal
+            Case filter_item.enumOperator.opGreaterThanOrEqualTo
               sb_filter2.Append(" >= ")
               sb_filter2.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.inside
+            Case filter_item.enumOperator.opInTheList
               sb_filter2.Append(" IN(")
               sb_filter2.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
               sb_filter2.Append(") ")
-            Case filter_item.enumOperator.lt
+            Case filter_item.enumOperator.opLessThan
               sb_filter2.Append(" < ")
               sb_filter2.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.ltequal
+            Case filter_item.enumOperator.opLessThanOrEqualTo
               sb_filter2.Append(" <= ")
               sb_filter2.Append(Me.SQLiteDT(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string"), FIET))
-            Case filter_item.enumOperator.Like
+            Case filter_item.enumOperator.opLike
               sb_filter2.Append(" LIKE ")
               sb_filter2.Append(Me.SQLiteDT(Me.SQLiteEscLike(SafeCast(events.Rows(i)(6), events.Rows(i).IsNull(6), "string")), FIET))
               sb_filter2.Append(" ESCAPE '\' ")
-            Case filter_item.enumOperator.IsNull
+            Case filter_item.enumOperator.opNull
               sb_filter2.Append(" IS NULL ")
           End Select
           sb_filter2.Append(") ")
 
           Select Case FILO
-            Case filter_item.enumLogicalOperator.andwith
+            Case filter_item.enumLogicalOperator.lgopAnd
               sb_filter2.Append("AND ")
-            Case filter_item.enumLogicalOperator.orwith
+            Case filter_item.enumLogicalOperator.lgopOr
               sb_filter2.Append("OR ")
           End Select
         Next
@@ -2644,43 +2644,43 @@ Public Class app_Core
           End If
           sb_filter2.Append(SafeCast(event_fields.Rows(0)(1), event_fields.Rows(0).IsNull(1), "string"))
           Select Case FIVO
-            Case filter_item.enumOperator.betwe
+            Case filter_item.enumOperator.opBetween
               sb_filter2.Append(" BETWEEN ")
               sb_filter2.Append(Me.SQLiteDT(myFI.Value, loc_EFDTE))
               sb_filter2.Append(" AND ")
               sb_filter2.Append(Me.SQLiteDT(myFI.ValueEx, loc_EFDTE))
-            Case filter_item.enumOperator.eql
+            Case filter_item.enumOperator.opEqualTo
               sb_filter2.Append(" = ")
               sb_filter2.Append(Me.SQLiteDT(myFI.Value, loc_EFDTE))
-            Case filter_item.enumOperator.gt
+            Case filter_item.enumOperator.opGreaterThan
               sb_filter2.Append(" > ")
               sb_filter2.Append(Me.SQLiteDT(myFI.Value, loc_EFDTE))
-            Case filter_item.enumOperator.gtequal
+            Case filter_item.enumOperator.opGreaterThanOrEqualTo
               sb_filter2.Append(" >= ")
               sb_filter2.Append(Me.SQLiteDT(myFI.Value, loc_EFDTE))
-            Case filter_item.enumOperator.inside
+            Case filter_item.enumOperator.opInTheList
               sb_filter2.Append(" IN(")
               sb_filter2.Append(Me.SQLiteDT(myFI.Value, loc_EFDTE))
               sb_filter2.Append(") ")
-            Case filter_item.enumOperator.lt
+            Case filter_item.enumOperator.opLessThan
               sb_filter2.Append(" < ")
               sb_filter2.Append(Me.SQLiteDT(myFI.Value, loc_EFDTE))
-            Case filter_item.enumOperator.ltequal
+            Case filter_item.enumOperator.opLessThanOrEqualTo
               sb_filter2.Append(" <= ")
               sb_filter2.Append(Me.SQLiteDT(myFI.Value, loc_EFDTE))
-            Case filter_item.enumOperator.Like
+            Case filter_item.enumOperator.opLike
               sb_filter2.Append(" LIKE ")
               sb_filter2.Append(Me.SQLiteDT(Me.SQLiteEscLike(myFI.Value), loc_EFDTE))
               sb_filter2.Append(" ESCAPE '\' ")
-            Case filter_item.enumOperator.IsNull
+            Case filter_item.enumOperator.opNull
               sb_filter2.Append(" IS NULL ")
           End Select
           sb_filter2.Append(") ")
 
           Select Case FILO
-            Case filter_item.enumLogicalOperator.andwith
+            Case filter_item.enumLogicalOperator.lgopAnd
               sb_filter2.Append("AND ")
-            Case filter_item.enumLogicalOperator.orwith
+            Case filter_item.enumLogicalOperator.lgopOr
               sb_filter2.Append("OR ")
           End Select
         Next
