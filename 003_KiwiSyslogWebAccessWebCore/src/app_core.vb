@@ -1362,6 +1362,26 @@ Public Class app_Core
       Return 1
     End Try
 
+    'Delete highlight items
+    Try
+      ret = dbSystem.Exec("DELETE FROM HighlightItem WHERE UID=" & UID & " AND HID=" & HID)
+    Catch ex As app_exception
+      Me.PushError(ex)
+      Try
+        ret = dbSystem.RollbackTrans()
+      Catch ex2 As app_exception
+        Me.PushError(ex2)
+        Try
+          dbSystem.Reset()
+        Catch ex3 As app_exception
+          Me.PushError(ex3)
+          Return 1
+        End Try
+        Return 1
+      End Try
+      Return 1
+    End Try
+
     'End database transaction
     Try
       ret = dbSystem.CommitTrans
@@ -2192,7 +2212,7 @@ Public Class app_Core
           Dim sqlRead As SqlCeDataReader = sqlCmd.ExecuteReader
 
           'Leap forward into the recordset
-          Do While nRecordCount < offset And sqlRead.Read
+          Do While nRecordCount < offset AndAlso sqlRead.Read
             nRecordCount = CType(nRecordCount + 1, UInteger)
           Loop
 
