@@ -1,4 +1,4 @@
-Partial Public Class CoreTests
+Public Class CoreTests
     Private ReadOnly db As New Databases()
 
     Private Shared Function NextError(ByVal core As app_Core) As UInteger
@@ -51,9 +51,7 @@ Partial Public Class CoreTests
         Assert.False(core.AuthUser("nobody", "E5E9FA1BA31ECD1AE84F75CAAA474F3A663F05F4", uid))
         Assert.Equal(51UI, NextError(core))
     End Sub
-End Class
 
-Partial Public Class CoreTests
     Private Shared Function Item(ByVal efid As UInteger, ByVal op As filter_item.enumOperator, ByVal value As String,
                                  Optional ByVal valueEx As String = Nothing, Optional ByVal pred As filter_item.enumPredicate = 0,
                                  Optional ByVal logical As filter_item.enumLogicalOperator = 0) As filter_item
