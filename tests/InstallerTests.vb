@@ -81,9 +81,9 @@ Public Class InstallerTests
         Assert.False(File.GetAttributes(Path.Combine(folder, "drivers\etc\hosts")).HasFlag(FileAttributes.ReadOnly))
     End Sub
 
-    Private Function AdminRow() As Object()
+    Private Shared Function AdminRow(ByVal db As Databases) As Object()
         Dim row(1) As Object
-        Using conn As New SqliteConnection("Data Source=" & Path.Combine(folder, "System.sdf"))
+        Using conn As New SqliteConnection("Data Source=" & db.SystemDb)
             conn.Open()
             Using reader As SqliteDataReader = New SqliteCommand("SELECT Name, Password FROM [User] WHERE UID=1", conn).ExecuteReader()
                 reader.Read()
@@ -95,11 +95,11 @@ Public Class InstallerTests
 
     <Fact>
     Public Sub DatabaseSetupStoresTheAdministratorWithTheHexHash()
-        Databases.Run(Path.Combine(folder, "System.sdf"), File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "db", "System.sql")))
-        InstallHost.Run(New Setup_SQLCEDB.Setup_SQLCEDB(), {"/DBPath=" & folder & "/", "/AdminLogin=root", "/AdminPassword=secret"})
-        Assert.Equal({"root", "E5E9FA1BA31ECD1AE84F75CAAA474F3A663F05F4"}, AdminRow())
-        InstallHost.Run(New Setup_SQLCEDB.Setup_SQLCEDB(), {"/DBPath=" & folder & "/", "/AdminLogin=admin"})
-        Assert.Equal({"admin", ""}, AdminRow())
+        Dim db As New Databases()
+        InstallHost.Run(New Setup_SQLCEDB.Setup_SQLCEDB(), {"/DBPath=" & db.Folder & "/", "/AdminLogin=root", "/AdminPassword=secret"})
+        Assert.Equal({"root", "E5E9FA1BA31ECD1AE84F75CAAA474F3A663F05F4"}, AdminRow(db))
+        InstallHost.Run(New Setup_SQLCEDB.Setup_SQLCEDB(), {"/DBPath=" & db.Folder & "/", "/AdminLogin=admin"})
+        Assert.Equal({"admin", ""}, AdminRow(db))
     End Sub
 
     <Fact>
