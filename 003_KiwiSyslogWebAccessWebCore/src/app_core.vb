@@ -1364,7 +1364,7 @@ Public Class app_Core
 
     'Delete highlight items
     Try
-      ret = dbSystem.Exec("DELETE FROM HighlightItem WHERE UID=@p0 AND HID=@p1", UID, HID)
+      ret = dbSystem.Exec("DELETE FROM HighlightItem WHERE UID=@p0 AND HID=@p1", {UID, HID})
     Catch ex As app_exception
       Me.PushError(ex)
       Try

@@ -152,16 +152,18 @@ Public Class db_system
 
         Return SUCCESS
     End Function
-    Public Function Exec(ByVal sSQL As String, ByVal ParamArray values() As Object) As UInt32
+    Public Function Exec(ByVal sSQL As String, Optional ByVal values() As Object = Nothing) As UInt32
         Dim cmd As SqlCeCommand
 
         Try
             cmd = New SqlCeCommand(sSQL, m_db)
 
             'values stand in the statement as @p0, @p1, ...
-            For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
+            If Not values Is Nothing Then
+                For i As Integer = 0 To values.Length - 1
+                    cmd.Parameters.AddWithValue("@p" & i, values(i))
+                Next
+            End If
 
             'if we have a local transaction activate it
             'I use this here because some stuff is done outside of a typical sproc (by lib)
