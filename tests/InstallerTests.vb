@@ -60,6 +60,9 @@ Public Class InstallerTests
     Public Sub HostsSetupAppendsTheAlias()
         Assert.Equal("127.0.0.1 localhost" & vbLf & "127.0.0.1" & vbTab & "kiwi.syslog.web.access" & Environment.NewLine,
                      Hosts("127.0.0.1 localhost" & vbLf, "/syslogwebhosts=Yes"))
+        ' A last line without a line break stays a line of its own.
+        Assert.Equal("127.0.0.1 localhost" & Environment.NewLine & "127.0.0.1" & vbTab & "kiwi.syslog.web.access" & Environment.NewLine,
+                     Hosts("127.0.0.1 localhost", "/syslogwebhosts=yes"))
     End Sub
 
     <Fact>

@@ -87,8 +87,14 @@ Imports System.IO
                             File.SetAttributes(hostsfile, FileAttributes.Normal)
                         End If
 
+                        'Does the last line end with a line break?
+                        Dim hostsText As String = File.ReadAllText(hostsfile)
+
                         'Create the writer object.
                         Dim objWriter As System.IO.StreamWriter = New System.IO.StreamWriter(hostsfile, True)
+
+                        'If not, end it before the access entry.
+                        If hostsText.Length > 0 And Not hostsText.EndsWith(vbLf) Then objWriter.WriteLine()
 
                         'Add the access entry.
                         objWriter.WriteLine("127.0.0.1" & Chr(9) & "kiwi.syslog.web.access")
