@@ -31,17 +31,16 @@ Imports System.Text
             'Open connection to SQL CE DB and update Admin user name and password to DB Table
             Dim mConnectionString As String = "Data Source=" & mDBPath.Trim & "System.sdf; Max Database Size=4091; Persist Security Info=False;"
             Dim mAlterString As String = "UPDATE [User] SET Name = @Name, Password = @Password WHERE (UID = 1)"
-            Dim conn As SqlCeConnection
-            conn = New SqlCeConnection(mConnectionString)
-            conn.Open()
-            Dim command As SqlCeCommand
-            command = New SqlCeCommand(mAlterString, conn)
-            command.Parameters.AddWithValue("@Name", mAdminLogin)
-            command.Parameters.AddWithValue("@Password", If(hashedPassword Is Nothing, "", hashedPassword))
-            command.ExecuteNonQuery()
-            command = Nothing
-            conn.Close()
-            conn = Nothing
+            Using conn As New SqlCeConnection(mConnectionString)
+                conn.Open()
+                Dim command As SqlCeCommand
+                command = New SqlCeCommand(mAlterString, conn)
+                command.Parameters.AddWithValue("@Name", mAdminLogin)
+                command.Parameters.AddWithValue("@Password", If(hashedPassword Is Nothing, "", hashedPassword))
+                command.ExecuteNonQuery()
+                command = Nothing
+                conn.Close()
+            End Using
 			
             MyBase.Install(savedState)
 			

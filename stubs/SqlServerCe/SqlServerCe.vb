@@ -3,6 +3,7 @@
 ' file is a SQLite database file. Only the members that this project calls are here.
 
 Public Class SqlCeConnection
+    Implements IDisposable
     Friend ReadOnly Inner As SqliteConnection
 
     ''' <summary>
@@ -21,6 +22,10 @@ Public Class SqlCeConnection
 
     Public Sub Close()
         Inner.Close()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Inner.Dispose()
     End Sub
 
     Public Function BeginTransaction() As SqlCeTransaction
