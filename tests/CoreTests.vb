@@ -86,6 +86,10 @@ Public Class CoreTests
         Dim log As String = File.ReadAllText(Directory.GetFiles(db.Folder, "*.log").Single())
         Assert.Contains(" - Requested filter not found. [5]" & vbCrLf, log)
         Assert.Contains(" - Cannot delete filter.  Filter ID does not exist. [36]" & vbCrLf, log)
+        ' A log that cannot be opened leaves the error on the stack all the same.
+        Dim unlogged As New app_Core(db.EventDb, db.SystemDb, Path.Combine(db.Folder, "none", "logs"))
+        Assert.Equal(1UI, unlogged.GetFilter(1, 9, fltr))
+        Assert.Equal(5UI, NextError(unlogged))
     End Sub
 
     <Fact>

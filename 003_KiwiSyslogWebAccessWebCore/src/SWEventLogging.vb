@@ -132,8 +132,13 @@ Friend NotInheritable Class SWEventLogging
                         If (Not (DebugWriter Is Nothing)) Then CType(DebugWriter, IDisposable).Dispose()
                     End Try
                 End If
-                ' WaitOne returns False on timeout, which ends the loop and the thread.
+                ' WaitOne returns False on timeout, which ends the loop and the thread unless a
+                ' message came in meanwhile; a caller after that starts a new thread.
                 blnWait = mWriteSignal.WaitOne(10000, True)
+                SyncLock mOutputDebugQueue
+                    If Not blnWait Then blnWait = mOutputDebugQueue.Count > 0
+                    If Not blnWait Then mDebugWriterThread = Nothing
+                End SyncLock
             Loop While blnWait
         Catch ex As Exception
             WriteEntry("There was an Error writing to debug log file " & mDebugLogFileName & vbCrLf & "Error Detail -" & ex.Message, EventLogEntryType.Warning, 3007)
@@ -252,9 +257,9 @@ Friend NotInheritable Class SWEventLogging
         Dim strLine As String
         If mErrorLogFileName IsNot Nothing AndAlso mErrorLogFileName.Length > 0 Then
             strLine = DateTime.Now.ToString(CultureInfo.CurrentCulture) + " - "
-            Dim fs As FileStream
-            fs = New FileStream(mErrorLogFileName, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
+            Dim fs As FileStream = Nothing
             Try
+                fs = New FileStream(mErrorLogFileName, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
                 If fs.CanWrite Then
                     With fs
                         .Write(System.Text.Encoding.ASCII.GetBytes(strLine), 0, System.Text.Encoding.ASCII.GetByteCount(strLine))
@@ -264,6 +269,7 @@ Friend NotInheritable Class SWEventLogging
                     End With
                 End If
                 Trace.WriteLine(DateTime.Now.ToString(CultureInfo.InvariantCulture) & " " & EventMessage)
+                Return fs.CanWrite
             Catch ex As Exception
                 ' Try and mention that we have an error to the Event Log
                 WriteEntry("There was an Error writing to log file " & mErrorLogFileName & vbCrLf & "Error Detail -" & ex.Message, EventLogEntryType.Warning, 3007)
