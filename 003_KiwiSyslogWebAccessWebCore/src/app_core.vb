@@ -614,6 +614,18 @@ Public Class app_Core
       Me.PushError(ex)
       FLTR = Nothing
       tmpDataTable = Nothing
+      Try
+        ret = dbSystem.RollbackTrans()
+      Catch ex2 As app_exception
+        Me.PushError(ex2)
+        Try
+          dbSystem.Reset()
+        Catch ex3 As app_exception
+          Me.PushError(ex3)
+          Return 1
+        End Try
+        Return 1
+      End Try
       Return 1
     End Try
 
@@ -1204,6 +1216,18 @@ Public Class app_Core
       Me.PushError(ex)
       HHLT = Nothing
       tmpDataTable = Nothing
+      Try
+        ret = dbSystem.RollbackTrans()
+      Catch ex2 As app_exception
+        Me.PushError(ex2)
+        Try
+          dbSystem.Reset()
+        Catch ex3 As app_exception
+          Me.PushError(ex3)
+          Return 1
+        End Try
+        Return 1
+      End Try
       Return 1
     End Try
 
@@ -2936,6 +2960,18 @@ Public Class app_Core
       Me.PushError(ex)
       USR = Nothing
       tmpDataTable = Nothing
+      Try
+        ret = dbSystem.RollbackTrans()
+      Catch ex2 As app_exception
+        Me.PushError(ex2)
+        Try
+          dbSystem.Reset()
+        Catch ex3 As app_exception
+          Me.PushError(ex3)
+          Return 1
+        End Try
+        Return 1
+      End Try
       Return 1
     End Try
 
