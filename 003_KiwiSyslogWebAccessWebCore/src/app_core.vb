@@ -2188,6 +2188,8 @@ Public Class app_Core
             DTBL_FINAL.Rows.Add(rowARRY)
             DTBL = DTBL_FINAL
             RecordCount = CType(nRecordCount + 1, UInteger)
+            sqlRead.Close()
+            sqlCmd.Dispose()
             Return 0
           Else
             'Obtain the rest of the events
@@ -2205,6 +2207,8 @@ Public Class app_Core
 
             RecordCount = nRecordCount
           End If
+          sqlRead.Close()
+          sqlCmd.Dispose()
 
         Catch ex As app_exception
           'Attach the sql command string if others have not done so yet
@@ -2247,6 +2251,8 @@ Public Class app_Core
             PushError(New app_exception(73, "No events found.", app_exception.errSeverity.Warning))
             DTBL_FINAL = Nothing
             DTBL = GetEmptyDataTable()
+            sqlRead.Close()
+            sqlCmd.Dispose()
             Return 1
           Else
             'Obtain the rest of the events
@@ -2268,6 +2274,8 @@ Public Class app_Core
 
             RecordCount = CType(nRecordCount + 1, UInteger)
           End If
+          sqlRead.Close()
+          sqlCmd.Dispose()
 
         Catch ex As app_exception
           'Attach the sql command string if others have not done so yet
@@ -2736,6 +2744,8 @@ Public Class app_Core
     Try
       Dim sqlCmd As New SqlCeCommand(sb_filter2.ToString, dbEvent.m_db)
       Dim sqlRead As SqlCeDataReader = sqlCmd.ExecuteReader
+      sqlRead.Close()
+      sqlCmd.Dispose()
     Catch ex As Exception
       Me.PushError(New app_exception(80, "SQL error in query.", app_exception.errSeverity.Warning))
       Return 1
@@ -2793,6 +2803,8 @@ Public Class app_Core
         DTBL_FINAL.Rows.Add(rowARRY)
         DTBL = DTBL_FINAL
         RecordCount = CType(nRecordCount + 1, UInteger)
+        sqlRead.Close()
+        sqlCmd.Dispose()
         Return 0
       Else
         'Obtain the rest of the events
@@ -2815,6 +2827,8 @@ Public Class app_Core
         RecordCount = CType(nRecordCount + 1, UInteger)
 
       End If
+      sqlRead.Close()
+      sqlCmd.Dispose()
 
     Catch ex As app_exception
       'Attach the sql command string if others have not done so yet

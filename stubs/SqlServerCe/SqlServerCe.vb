@@ -76,6 +76,10 @@ Public Class SqlCeCommand
         Return New SqlCeDataReader(mInner.ExecuteReader())
     End Function
 
+    Public Sub Dispose()
+        mInner.Dispose()
+    End Sub
+
     ''' <summary>
     ''' SQL Server Compact reads + beside a string as concatenation and the literals 'true' and
     ''' 'false' as the bit values 1 and 0; SQLite needs || and the numbers. Nothing else changes,
@@ -137,6 +141,10 @@ Public Class SqlCeDataReader
     Public Function GetFieldType(ByVal ordinal As Integer) As Type
         Return mInner.GetFieldType(ordinal)
     End Function
+
+    Public Sub Close()
+        mInner.Close()
+    End Sub
 End Class
 
 Public Class SqlCeDataAdapter
