@@ -3376,6 +3376,7 @@ Public Class app_Core
     Dim x As String
     x = s.Replace("\", "\\")
     x = x.Replace("%", "\%")
+    x = x.Replace("_", "\_")
     Return "%" & x & "%"
   End Function
 
