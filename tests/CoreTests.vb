@@ -286,6 +286,10 @@ Public Class CoreTests
         Assert.Equal(2UI, count)
         Assert.Equal(0UI, core.GetEventCountEx("SyslogEvent", "SELECT COUNT(*) FROM SyslogEvent WHERE Host='db01'", count))
         Assert.Equal(2UI, count)
+        Dim stale As New filter With {.Custom = True, .CustomSQL = "SELECT Mesage FROM SyslogEvent"}
+        Assert.Equal(0UI, core.AddFilter(1, stale))
+        Assert.Equal(1UI, core.GetEvents(1, stale.FID, 0, 10, table, count))
+        Assert.Equal(3UI, NextError(core))
 
         Dim sql As String = Nothing
         Assert.Equal(0UI, core.TestFilter(1, plain, sql))

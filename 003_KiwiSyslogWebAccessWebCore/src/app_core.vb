@@ -2843,6 +2843,12 @@ Public Class app_Core
       DTBL = GetEmptyDataTable()
       Return 1
 
+    Catch ex As Exception
+      'The query itself failed, e.g. a custom filter's own SQL
+      Me.PushError(New app_exception(3, "Event database general exception.", app_exception.errSeverity.Critical, True, ex.Message & " [SQL: " & sql & "]"))
+      DTBL = GetEmptyDataTable()
+      Return 1
+
     End Try
 
     If DTBL_FINAL.Rows.Count = 0 Then
