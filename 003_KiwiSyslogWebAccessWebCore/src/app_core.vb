@@ -170,7 +170,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     DTBL = New DataTable
@@ -180,13 +180,13 @@ Public Class app_Core
       Me.PushError(ex)
       FID = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(2, "No filters found.", app_exception.errSeverity.Warning))
       FID = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       ReDim FilterID(DTBL.Rows.Count - 1)
       x = 0
@@ -195,7 +195,7 @@ Public Class app_Core
       Next
       FID = FilterID
       DTBL = Nothing
-      Return 0
+      Return SUCCESS
     End If
 
   End Function
@@ -211,7 +211,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query to find the selected filter
@@ -223,10 +223,10 @@ Public Class app_Core
       Me.PushError(ex)
       FilterItemsDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     FilterItemsDataTable = DTBL
-    Return 0
+    Return SUCCESS
   End Function
 
   ''' <summary>
@@ -240,7 +240,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query
@@ -257,16 +257,16 @@ Public Class app_Core
       Me.PushError(ex)
       FilterDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(2, "No filters found.", app_exception.errSeverity.Warning))
       FilterDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       FilterDataTable = DTBL
-      Return 0
+      Return SUCCESS
     End If
 
   End Function
@@ -286,7 +286,7 @@ Public Class app_Core
     Dim ret As UInteger
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query to find the selected filter
@@ -298,12 +298,12 @@ Public Class app_Core
       Me.PushError(ex)
       FLTR = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(5, "Requested filter not found.", app_exception.errSeverity.Critical))
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Create the filter object
@@ -326,7 +326,7 @@ Public Class app_Core
       FLTR = Nothing
       DTBL = Nothing
       tmpFilterItemDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpFilterItemDataTable.Rows.Count = 0 Then
       tmpFilter.items = New List(Of filter_item)
@@ -352,7 +352,7 @@ Public Class app_Core
     FLTR = tmpFilter
     DTBL = Nothing
     tmpFilterItemDataTable = Nothing
-    Return 0
+    Return SUCCESS
 
   End Function
 
@@ -372,13 +372,13 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Ensure the filter object is valid
     If FLTR Is Nothing Then
       Me.PushError(New app_exception(7, "Cannot update filter.  Invalid filter error.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     Else
       tmp_FID = FLTR.FID
     End If
@@ -391,12 +391,12 @@ Public Class app_Core
       Me.PushError(ex)
       FLTR = Nothing
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpDataTable.Rows.Count = 0 Then
       Me.PushError(New app_exception(8, "Cannot update filter.  Filter ID does not exist.", app_exception.errSeverity.Critical))
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       tmpDataTable = Nothing
     End If
@@ -406,7 +406,7 @@ Public Class app_Core
       ret = dbSystem.BeginTrans
     Catch ex As app_exception
       Me.PushError(ex)
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Delete all filter items
@@ -422,11 +422,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the filter
@@ -449,11 +449,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the filter items
@@ -499,11 +499,11 @@ Public Class app_Core
               dbSystem.Reset()
             Catch ex3 As app_exception
               Me.PushError(ex3)
-              Return 1
+              Return ERROR_OCCURRED
             End Try
-            Return 1
+            Return ERROR_OCCURRED
           End Try
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         cnt += 1
       Next
@@ -511,7 +511,7 @@ Public Class app_Core
       'verify all the items made it into the database table
       If cnt <> retcnt Then
         Me.PushError(New app_exception(18, "Unable to update all Filter Items.", app_exception.errSeverity.Critical))
-        Return 1
+        Return ERROR_OCCURRED
       End If
     End If
 
@@ -528,14 +528,14 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
-    Return 0
+    Return SUCCESS
   End Function
 
   ''' <summary>
@@ -554,13 +554,13 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Ensure the filter object is valid
     If FLTR Is Nothing Then
       Me.PushError(New app_exception(34, "Cannot add filter.  Invalid filter error.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain next filter ID
@@ -571,7 +571,7 @@ Public Class app_Core
       Me.PushError(ex)
       FLTR = Nothing
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpDataTable.Rows.Count = 0 Then
       new_FID = 1
@@ -585,7 +585,7 @@ Public Class app_Core
       ret = dbSystem.BeginTrans
     Catch ex As app_exception
       Me.PushError(ex)
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the filter
@@ -622,11 +622,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the filter items
@@ -672,18 +672,18 @@ Public Class app_Core
               dbSystem.Reset()
             Catch ex3 As app_exception
               Me.PushError(ex3)
-              Return 1
+              Return ERROR_OCCURRED
             End Try
-            Return 1
+            Return ERROR_OCCURRED
           End Try
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         cnt += 1
       Next
       'verify all the items made it into the database table
       If cnt <> retcnt Then
         Me.PushError(New app_exception(18, "Unable to update all Filter Items.", app_exception.errSeverity.Critical))
-        Return 1
+        Return ERROR_OCCURRED
       End If
     End If
 
@@ -700,16 +700,16 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Success
     FLTR.FID = new_FID
-    Return 0
+    Return SUCCESS
   End Function
 
   ''' <summary>
@@ -722,7 +722,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query to find the selected filter
@@ -732,12 +732,12 @@ Public Class app_Core
     Catch ex As app_exception
       Me.PushError(ex)
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(36, "Cannot delete filter.  Filter ID does not exist.", app_exception.errSeverity.Critical))
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       DTBL = Nothing
     End If
@@ -747,7 +747,7 @@ Public Class app_Core
       ret = dbSystem.BeginTrans
     Catch ex As app_exception
       Me.PushError(ex)
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Delete the filter
@@ -763,11 +763,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Delete filter items
@@ -783,11 +783,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'End database transaction
@@ -803,14 +803,14 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
-    Return 0
+    Return SUCCESS
   End Function
 
 #End Region
@@ -830,7 +830,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     DTBL = New DataTable
@@ -840,13 +840,13 @@ Public Class app_Core
       Me.PushError(ex)
       HID = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(20, "No highlights found.", app_exception.errSeverity.Warning))
       HID = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       ReDim HighlightID(DTBL.Rows.Count - 1)
       x = 0
@@ -855,7 +855,7 @@ Public Class app_Core
       Next
       HID = HighlightID
       DTBL = Nothing
-      Return 0
+      Return SUCCESS
     End If
 
   End Function
@@ -874,7 +874,7 @@ Public Class app_Core
     Dim ret As UInteger
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query to find the selected highlight
@@ -885,12 +885,12 @@ Public Class app_Core
       Me.PushError(ex)
       HHLT = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(21, "Requested highlight not found.", app_exception.errSeverity.Critical))
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Create the highlight object
@@ -922,7 +922,7 @@ Public Class app_Core
       HHLT = Nothing
       DTBL = Nothing
       tmpHighlightItemDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpHighlightItemDataTable.Rows.Count = 0 Then
       Me.PushError(New app_exception(22, "Requested highlight contains no items.", app_exception.errSeverity.Warning))
@@ -955,7 +955,7 @@ Public Class app_Core
     HHLT = tmpHighlight
     DTBL = Nothing
     tmpHighlightItemDataTable = Nothing
-    Return 0
+    Return SUCCESS
 
   End Function
 
@@ -975,13 +975,13 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Ensure the highlight object is valid
     If HHLT Is Nothing Then
       Me.PushError(New app_exception(23, "Cannot update highlight.  Invalid highlight error.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     Else
       tmp_HID = HHLT.HID
     End If
@@ -994,12 +994,12 @@ Public Class app_Core
       Me.PushError(ex)
       HHLT = Nothing
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpDataTable.Rows.Count = 0 Then
       Me.PushError(New app_exception(24, "Cannot update highlight.  Highlight ID does not exist.", app_exception.errSeverity.Critical))
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       tmpDataTable = Nothing
     End If
@@ -1009,7 +1009,7 @@ Public Class app_Core
       ret = dbSystem.BeginTrans
     Catch ex As app_exception
       Me.PushError(ex)
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Delete all highlight items
@@ -1025,11 +1025,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the highlight
@@ -1049,11 +1049,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the highlight items
@@ -1111,11 +1111,11 @@ Public Class app_Core
               dbSystem.Reset()
             Catch ex3 As app_exception
               Me.PushError(ex3)
-              Return 1
+              Return ERROR_OCCURRED
             End Try
-            Return 1
+            Return ERROR_OCCURRED
           End Try
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         cnt += 1
       Next
@@ -1123,7 +1123,7 @@ Public Class app_Core
       'verify all the items made it into the database table
       If cnt <> retcnt Then
         Me.PushError(New app_exception(32, "Unable to update all Highlight Items.", app_exception.errSeverity.Critical))
-        Return 1
+        Return ERROR_OCCURRED
       End If
     End If
 
@@ -1140,14 +1140,14 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
-    Return 0
+    Return SUCCESS
   End Function
 
   ''' <summary>
@@ -1166,13 +1166,13 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Ensure the highlight object is valid
     If HHLT Is Nothing Then
       Me.PushError(New app_exception(35, "Cannot add highlight.  Invalid highlight error.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain next highlight ID
@@ -1183,7 +1183,7 @@ Public Class app_Core
       Me.PushError(ex)
       HHLT = Nothing
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpDataTable.Rows.Count = 0 Then
       new_HID = 1
@@ -1197,7 +1197,7 @@ Public Class app_Core
       ret = dbSystem.BeginTrans
     Catch ex As app_exception
       Me.PushError(ex)
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the highlight
@@ -1224,11 +1224,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the highlight items
@@ -1286,18 +1286,18 @@ Public Class app_Core
               dbSystem.Reset()
             Catch ex3 As app_exception
               Me.PushError(ex3)
-              Return 1
+              Return ERROR_OCCURRED
             End Try
-            Return 1
+            Return ERROR_OCCURRED
           End Try
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         cnt += 1
       Next
       'verify all the items made it into the database table
       If cnt <> retcnt Then
         Me.PushError(New app_exception(32, "Unable to update all Highlight Items.", app_exception.errSeverity.Critical))
-        Return 1
+        Return ERROR_OCCURRED
       End If
     End If
 
@@ -1314,16 +1314,16 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Success
     HHLT.HID = new_HID
-    Return 0
+    Return SUCCESS
   End Function
 
   ''' <summary>
@@ -1336,7 +1336,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query to find the selected highlight
@@ -1346,12 +1346,12 @@ Public Class app_Core
     Catch ex As app_exception
       Me.PushError(ex)
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(37, "Cannot delete highlight.  Highlight ID does not exist.", app_exception.errSeverity.Critical))
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       DTBL = Nothing
     End If
@@ -1361,7 +1361,7 @@ Public Class app_Core
       ret = dbSystem.BeginTrans
     Catch ex As app_exception
       Me.PushError(ex)
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Delete the highlight
@@ -1379,11 +1379,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Delete highlight items
@@ -1399,11 +1399,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'End database transaction
@@ -1419,14 +1419,14 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
-    Return 0
+    Return SUCCESS
   End Function
 
 #End Region
@@ -1443,7 +1443,7 @@ Public Class app_Core
     Dim ret As UInteger
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query
@@ -1454,16 +1454,16 @@ Public Class app_Core
       Me.PushError(ex)
       EventDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(38, "No event types found.", app_exception.errSeverity.Warning))
       EventDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       EventDataTable = DTBL
-      Return 0
+      Return SUCCESS
     End If
   End Function
 
@@ -1478,7 +1478,7 @@ Public Class app_Core
     Dim ret As UInteger
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query
@@ -1489,16 +1489,16 @@ Public Class app_Core
       Me.PushError(ex)
       EventDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(57, "No event fields found.", app_exception.errSeverity.Warning))
       EventDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       EventDataTable = DTBL
-      Return 0
+      Return SUCCESS
     End If
   End Function
 
@@ -1507,7 +1507,7 @@ Public Class app_Core
     Dim ret As UInteger
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query
@@ -1518,16 +1518,16 @@ Public Class app_Core
       Me.PushError(ex)
       EventDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(57, "No event fields found.", app_exception.errSeverity.Warning))
       EventDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       EventDataTable = DTBL
-      Return 0
+      Return SUCCESS
     End If
   End Function
 
@@ -1544,7 +1544,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query
@@ -1556,13 +1556,13 @@ Public Class app_Core
       Me.PushError(ex)
       ETID = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(38, "No event types found.", app_exception.errSeverity.Warning))
       ETID = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       ReDim TypeList(DTBL.Rows.Count - 1)
       X = 0
@@ -1571,7 +1571,7 @@ Public Class app_Core
       Next
       ETID = TypeList
       DTBL = Nothing
-      Return 0
+      Return SUCCESS
     End If
   End Function
 
@@ -1590,7 +1590,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query to obtain the specified event type
@@ -1601,12 +1601,12 @@ Public Class app_Core
       Me.PushError(ex)
       ETYP = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(39, "Requested event type not found.", app_exception.errSeverity.Critical))
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Create the event type object
@@ -1624,7 +1624,7 @@ Public Class app_Core
       ETYP = Nothing
       DTBL = Nothing
       tmpEventFieldDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpEventFieldDataTable.Rows.Count = 0 Then
       Me.PushError(New app_exception(40, "Requested event type contains no event fields.", app_exception.errSeverity.Warning))
@@ -1645,7 +1645,7 @@ Public Class app_Core
     ETYP = tmpEventType
     DTBL = Nothing
     tmpEventFieldDataTable = Nothing
-    Return 0
+    Return SUCCESS
 
   End Function
 
@@ -1673,7 +1673,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain filter from db
@@ -1684,13 +1684,13 @@ Public Class app_Core
       Me.PushError(ex)
       DTBL = Nothing
       EventCount = 0
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(5, "Requested filter not found.", app_exception.errSeverity.Critical))
       DTBL = Nothing
       EventCount = 0
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain the event count
@@ -1708,7 +1708,7 @@ Public Class app_Core
       Catch ex As Exception
         Me.PushError(New app_exception(53, "Unable to determine event count.", app_exception.errSeverity.Warning))
         EventCount = 0
-        Return 1
+        Return ERROR_OCCURRED
       End Try
 
     Else
@@ -1736,7 +1736,7 @@ Public Class app_Core
         Me.PushError(ex)
         events = Nothing
         EventCount = 0
-        Return 1
+        Return ERROR_OCCURRED
       End Try
 
       'verify we have something to do
@@ -1758,7 +1758,7 @@ Public Class app_Core
           Me.PushError(ex)
           DTBL2 = Nothing
           EventCount = 0
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         sEventName = SafeCast(DTBL2.Rows(0)(0), DTBL2.Rows(0).IsNull(0), "string")
         sql_command = "SELECT Count(*) FROM " & sEventName
@@ -1779,7 +1779,7 @@ Public Class app_Core
           Me.PushError(ex)
           DTBL = Nothing
           EventCount = 0
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         Dim i As Integer
         For i = 0 To event_fields.Rows.Count - 1
@@ -1888,7 +1888,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     DTBL = New DataTable
@@ -1904,17 +1904,17 @@ Public Class app_Core
       Me.PushError(ex)
       DTBL = Nothing
       EventCount = 0
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(41, "No events match the filter criteria.", app_exception.errSeverity.Warning))
       DTBL = Nothing
       EventCount = 0
-      Return 1
+      Return ERROR_OCCURRED
     Else
       EventCount = SafeCast(DTBL.Rows(0)(0), DTBL.Rows(0).IsNull(0), "uint32")
-      Return 0
+      Return SUCCESS
     End If
   End Function
 
@@ -1933,7 +1933,7 @@ Public Class app_Core
     Dim sField As String
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain the event field list for the specified event (ETID)
@@ -1952,7 +1952,7 @@ Public Class app_Core
       Me.PushError(ex)
       iLookupCount = 0
       DTBL_EF = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Obtain the event type list for populating the event (ETID) drop-down box
@@ -1971,14 +1971,14 @@ Public Class app_Core
       Me.PushError(ex)
       iLookupCount = 0
       DTBL_ET = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     If DTBL_EF.Rows.Count = 0 Then
       Me.PushError(New app_exception(41, "No events match the filter criteria.", app_exception.errSeverity.Warning))
       iLookupCount = 0
       DTBL_EF = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       'Populate filter name
       loc_field_name = SafeCast(DTBL_EF.Rows(0)(0), DTBL_EF.Rows(0).IsNull(0), "string")
@@ -2007,12 +2007,12 @@ Public Class app_Core
           iLookupCount = 0
           DTBL_ENUM = Nothing
           DTBL_EF = Nothing
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         iLookupCount = SafeCast(DTBL_ENUM.Rows(0)(0), DTBL_ENUM.Rows(0).IsNull(0), "uint32")
         DTBL_ENUM = Nothing
         DTBL_EF = Nothing
-        Return 0
+        Return SUCCESS
 
       Else
         'Filter is based on user-defined (non-enum) values (available in db_event)
@@ -2032,12 +2032,12 @@ Public Class app_Core
           iLookupCount = 0
           DTBL_ENUM = Nothing
           DTBL_EF = Nothing
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         iLookupCount = SafeCast(DTBL_ENUM.Rows(0)(0), DTBL_ENUM.Rows(0).IsNull(0), "uint32")
         DTBL_ENUM = Nothing
         DTBL_EF = Nothing
-        Return 0
+        Return SUCCESS
       End If
     End If
 
@@ -2050,7 +2050,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain the event field list for the specified event (ETID)
@@ -2068,11 +2068,11 @@ Public Class app_Core
       End If
       Me.PushError(ex)
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     EFDTID = SafeCast(DTBL.Rows(0)(0), DTBL.Rows(0).IsNull(0), "uint32")
-    Return 0
+    Return SUCCESS
   End Function
 
   ''' <summary>
@@ -2096,7 +2096,7 @@ Public Class app_Core
     Dim loc_filter_contains_enum_values As Boolean
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain the event field list for the specified event (ETID)
@@ -2115,7 +2115,7 @@ Public Class app_Core
       Me.PushError(ex)
       DTBL = Nothing
       DTBL_EF = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Obtain the event type list for populating the event (ETID) drop-down box
@@ -2134,14 +2134,14 @@ Public Class app_Core
       Me.PushError(ex)
       DTBL = Nothing
       DTBL_ET = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     If DTBL_EF.Rows.Count = 0 Then
       Me.PushError(New app_exception(41, "No events match the filter criteria.", app_exception.errSeverity.Warning))
       DTBL = Nothing
       DTBL_EF = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       'Populate filter name
       loc_field_name = SafeCast(DTBL_EF.Rows(0)(0), DTBL_EF.Rows(0).IsNull(0), "string")
@@ -2190,7 +2190,7 @@ Public Class app_Core
             RecordCount = CType(nRecordCount + 1, UInteger)
             sqlRead.Close()
             sqlCmd.Dispose()
-            Return 0
+            Return SUCCESS
           Else
             'Obtain the rest of the events
             nRecordCount = CType(nRecordCount + 1, UInteger)
@@ -2221,13 +2221,13 @@ Public Class app_Core
           Me.PushError(ex)
           DTBL = Nothing
           DTBL_EF = Nothing
-          Return 1
+          Return ERROR_OCCURRED
 
         End Try
 
         DTBL = DTBL_FINAL
         DTBL_EF = Nothing
-        Return 0
+        Return SUCCESS
 
       Else
         'DTBL_FINAL will contain the raw data fields
@@ -2253,7 +2253,7 @@ Public Class app_Core
             DTBL = GetEmptyDataTable()
             sqlRead.Close()
             sqlCmd.Dispose()
-            Return 1
+            Return ERROR_OCCURRED
           Else
             'Obtain the rest of the events
             nRecordCount = CType(nRecordCount + 1, UInteger)
@@ -2288,13 +2288,13 @@ Public Class app_Core
           Me.PushError(ex)
           DTBL = Nothing
           DTBL_EF = Nothing
-          Return 1
+          Return ERROR_OCCURRED
 
         End Try
 
         DTBL = DTBL_FINAL
         DTBL_EF = Nothing
-        Return 0
+        Return SUCCESS
 
       End If
     End If
@@ -2319,7 +2319,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain filter from db
@@ -2330,13 +2330,13 @@ Public Class app_Core
       Me.PushError(ex)
       DTBL_F = Nothing
       DTBL = GetEmptyDataTable()
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL_F.Rows.Count = 0 Then
       Me.PushError(New app_exception(5, "Requested filter not found.", app_exception.errSeverity.Critical))
       DTBL_F = Nothing
       DTBL = GetEmptyDataTable()
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain the events
@@ -2378,7 +2378,7 @@ Public Class app_Core
         Me.PushError(ex)
         events = Nothing
         DTBL = GetEmptyDataTable()
-        Return 1
+        Return ERROR_OCCURRED
       End Try
 
       'verify we have something to do
@@ -2400,7 +2400,7 @@ Public Class app_Core
           Me.PushError(ex)
           DTBL = GetEmptyDataTable()
           DTBL2 = Nothing
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         loc_filter_name = SafeCast(DTBL2.Rows(0)(0), DTBL2.Rows(0).IsNull(0), "string")
 
@@ -2414,7 +2414,7 @@ Public Class app_Core
           Me.PushError(ex)
           DTBL = GetEmptyDataTable()
           event_fields = Nothing
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         For i = 0 To event_fields.Rows.Count - 1
           If strSelectFields.ToString <> vbNullString Then
@@ -2446,7 +2446,7 @@ Public Class app_Core
           Me.PushError(ex)
           DTBL_F = Nothing
           DTBL = GetEmptyDataTable()
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         For i = 0 To event_fields.Rows.Count - 1
           If strSelectFields.ToString <> vbNullString Then
@@ -2552,7 +2552,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     FLTID = FLT.FID
@@ -2583,7 +2583,7 @@ Public Class app_Core
           Me.PushError(ex)
           sResult = "Could not obtain event type name."
           DTBL2 = Nothing
-          Return 1
+          Return ERROR_OCCURRED
         End Try
 
         loc_filter_name = SafeCast(DTBL2.Rows(0)(0), DTBL2.Rows(0).IsNull(0), "string")
@@ -2598,7 +2598,7 @@ Public Class app_Core
           Me.PushError(ex)
           sResult = "Could not obtain event field names."
           event_fields = Nothing
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         For i = 0 To event_fields.Rows.Count - 1
           If strSelectFields.ToString <> vbNullString Then
@@ -2629,7 +2629,7 @@ Public Class app_Core
           Me.PushError(ex)
           sResult = "Could not obtain event type name."
           DTBL2 = Nothing
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         loc_filter_name = SafeCast(DTBL2.Rows(0)(0), DTBL2.Rows(0).IsNull(0), "string")
 
@@ -2642,7 +2642,7 @@ Public Class app_Core
           Me.PushError(ex)
           event_fields = Nothing
           sResult = "Could not obtain event field names."
-          Return 1
+          Return ERROR_OCCURRED
         End Try
         For i = 0 To event_fields.Rows.Count - 1
           If strSelectFields.ToString <> vbNullString Then
@@ -2680,7 +2680,7 @@ Public Class app_Core
             Me.PushError(ex)
             event_fields = Nothing
             sResult = "Could not obtain event field names."
-            Return 1
+            Return ERROR_OCCURRED
           End Try
 
           'Pick off some filter items
@@ -2748,10 +2748,10 @@ Public Class app_Core
       sqlCmd.Dispose()
     Catch ex As Exception
       Me.PushError(New app_exception(80, "SQL error in query.", app_exception.errSeverity.Warning))
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     sResult = sb_filter2.ToString
-    Return 0
+    Return SUCCESS
 
   End Function
 
@@ -2771,7 +2771,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     nRecordCount = 0
@@ -2805,7 +2805,7 @@ Public Class app_Core
         RecordCount = CType(nRecordCount + 1, UInteger)
         sqlRead.Close()
         sqlCmd.Dispose()
-        Return 0
+        Return SUCCESS
       Else
         'Obtain the rest of the events
         nRecordCount = CType(nRecordCount + 1, UInteger)
@@ -2841,13 +2841,13 @@ Public Class app_Core
       Me.PushError(ex)
       DTBL_FINAL = Nothing
       DTBL = GetEmptyDataTable()
-      Return 1
+      Return ERROR_OCCURRED
 
     Catch ex As Exception
       'The query itself failed, e.g. a custom filter's own SQL
       Me.PushError(New app_exception(3, "Event database general exception.", app_exception.errSeverity.Critical, True, ex.Message & " [SQL: " & sql & "]"))
       DTBL = GetEmptyDataTable()
-      Return 1
+      Return ERROR_OCCURRED
 
     End Try
 
@@ -2855,10 +2855,10 @@ Public Class app_Core
       Me.PushError(New app_exception(41, "No events match the filter criteria.", app_exception.errSeverity.Warning))
       DTBL_FINAL = Nothing
       DTBL = GetEmptyDataTable()
-      Return 1
+      Return ERROR_OCCURRED
     Else
       DTBL = DTBL_FINAL
-      Return 0
+      Return SUCCESS
     End If
 
   End Function
@@ -2881,13 +2881,13 @@ Public Class app_Core
     Dim tmpEncodedPwd As String
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Ensure the user object is valid
     If USR Is Nothing Then
       Me.PushError(New app_exception(48, "Cannot add user.  Invalid user error.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Obtain next user ID
@@ -2898,7 +2898,7 @@ Public Class app_Core
       Me.PushError(ex)
       USR = Nothing
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpDataTable.Rows.Count = 0 OrElse tmpDataTable.Rows(0).IsNull(0) Then
       new_UID = 1
@@ -2914,13 +2914,13 @@ Public Class app_Core
       Me.PushError(ex)
       USR = Nothing
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpDataTable.Rows.Count <> 0 Then
       Me.PushError(New app_exception(49, "Cannot add user.  User name already exists.", app_exception.errSeverity.Critical))
       USR = Nothing
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End If
     tmpDataTable = Nothing
 
@@ -2929,7 +2929,7 @@ Public Class app_Core
       ret = dbSystem.BeginTrans
     Catch ex As app_exception
       Me.PushError(ex)
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the user object
@@ -2988,11 +2988,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'End database transaction
@@ -3008,16 +3008,16 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Success
     USR.UID = new_UID
-    Return 0
+    Return SUCCESS
 
   End Function
 
@@ -3033,7 +3033,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Perform the SQL query to find the selected user
@@ -3045,12 +3045,12 @@ Public Class app_Core
       Me.PushError(ex)
       USR = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(54, "Requested user not found.", app_exception.errSeverity.Critical))
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Create the user object
@@ -3068,7 +3068,7 @@ Public Class app_Core
 
     USR = tmpUser
     DTBL = Nothing
-    Return 0
+    Return SUCCESS
 
   End Function
 
@@ -3084,13 +3084,13 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Ensure the user object is valid
     If USR Is Nothing Then
       Me.PushError(New app_exception(55, "Cannot update user.  Invalid user error.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     'Verify the user exists
@@ -3101,12 +3101,12 @@ Public Class app_Core
       Me.PushError(ex)
       USR = Nothing
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpDataTable.Rows.Count = 0 Then
       Me.PushError(New app_exception(56, "Cannot update user.  User ID does not exist.", app_exception.errSeverity.Critical))
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       tmpDataTable = Nothing
     End If
@@ -3116,7 +3116,7 @@ Public Class app_Core
       ret = dbSystem.BeginTrans
     Catch ex As app_exception
       Me.PushError(ex)
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'Update the user
@@ -3142,11 +3142,11 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
     'End database transaction
@@ -3162,14 +3162,14 @@ Public Class app_Core
           dbSystem.Reset()
         Catch ex3 As app_exception
           Me.PushError(ex3)
-          Return 1
+          Return ERROR_OCCURRED
         End Try
-        Return 1
+        Return ERROR_OCCURRED
       End Try
-      Return 1
+      Return ERROR_OCCURRED
     End Try
 
-    Return 0
+    Return SUCCESS
   End Function
 
   ''' <summary>
@@ -3185,7 +3185,7 @@ Public Class app_Core
 
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     DTBL = New DataTable
@@ -3195,13 +3195,13 @@ Public Class app_Core
       Me.PushError(ex)
       UID = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If DTBL.Rows.Count = 0 Then
       Me.PushError(New app_exception(50, "No users found.", app_exception.errSeverity.Warning))
       UID = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       ReDim UIDList(DTBL.Rows.Count - 1)
       X = 0
@@ -3210,7 +3210,7 @@ Public Class app_Core
       Next
       UID = UIDList
       DTBL = Nothing
-      Return 0
+      Return SUCCESS
     End If
 
   End Function
@@ -3220,7 +3220,7 @@ Public Class app_Core
     Dim ret As UInteger
     If bInitialized = False Then
       Me.PushError(New app_exception(1, "Application core not yet initialized.", app_exception.errSeverity.Critical))
-      Return 1
+      Return ERROR_OCCURRED
     End If
 
     tmpDataTable = New DataTable
@@ -3229,16 +3229,16 @@ Public Class app_Core
     Catch ex As app_exception
       Me.PushError(ex)
       tmpDataTable = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     End Try
     If tmpDataTable.Rows.Count = 0 Then
       Me.PushError(New app_exception(50, "No users found.", app_exception.errSeverity.Warning))
       tmpDataTable = Nothing
       DTBL = Nothing
-      Return 1
+      Return ERROR_OCCURRED
     Else
       DTBL = tmpDataTable
-      Return 0
+      Return SUCCESS
     End If
 
   End Function
