@@ -97,7 +97,7 @@ Imports System.IO
                         If hostsText.Length > 0 And Not hostsText.EndsWith(vbLf) Then objWriter.WriteLine()
 
                         'Add the access entry.
-                        objWriter.WriteLine("127.0.0.1" & Chr(9) & "kiwi.syslog.web.access")
+                        objWriter.WriteLine("127.0.0.1" & vbTab & "kiwi.syslog.web.access")
 
                         'Close the file.
                         objWriter.Close()

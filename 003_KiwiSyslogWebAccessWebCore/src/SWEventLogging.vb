@@ -129,7 +129,7 @@ Friend NotInheritable Class SWEventLogging
                         DebugWriter.Flush()
                         DebugWriter.Close()
                     Finally
-                        If (Not (DebugWriter Is Nothing)) Then CType(DebugWriter, IDisposable).Dispose()
+                        If (Not (DebugWriter Is Nothing)) Then DebugWriter.Dispose()
                     End Try
                 End If
                 ' WaitOne returns False on timeout, which ends the loop and the thread unless a

@@ -2173,7 +2173,7 @@ Public Class app_Core
 
           'Leap forward into the recordset
           Dim bRead As Boolean
-          If CType(offset, Long) > 0 Then
+          If offset > 0 Then
             Do
               bRead = sqlRead.Read
               nRecordCount = CType(nRecordCount + 1, UInteger)
@@ -2784,7 +2784,7 @@ Public Class app_Core
 
       'Leap forward into the recordset
       Dim bRead As Boolean
-      If CType(offset, Long) > 0 Then
+      If offset > 0 Then
         Do
           bRead = sqlRead.Read
           nRecordCount = CType(nRecordCount + 1, UInteger)
