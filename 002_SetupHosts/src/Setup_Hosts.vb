@@ -29,19 +29,19 @@ Imports System.IO
                     'the file exists.
 
                     Dim hostsfile As String
-                    Dim etcPath As String
+                    Dim systemPath As String
                     Dim line As String
                     ' True means the alias is already present, so the file is left unchanged.
-                    Dim messageOnFailure As Boolean
+                    Dim entryFound As Boolean
                     Dim fileDoesntExist As Boolean
 
                     'Path for the Windows system32 path (C:\Windows\System32).
-                    etcPath = System.Environment.GetFolderPath(Environment.SpecialFolder.System)
+                    systemPath = System.Environment.GetFolderPath(Environment.SpecialFolder.System)
 
                     'Path for the Windows hosts file.
-                    hostsfile = Path.Combine(etcPath, "drivers\etc\hosts")
+                    hostsfile = Path.Combine(systemPath, "drivers\etc\hosts")
 
-                    messageOnFailure = False
+                    entryFound = False
                     fileDoesntExist = False
 
                     If Not File.Exists(hostsfile) Then
@@ -65,7 +65,7 @@ Imports System.IO
 
                                 'Is the access entry there (already)?
                                 If line.ToLower.Contains("kiwi.syslog.web.access") Then
-                                    messageOnFailure = True
+                                    entryFound = True
                                     Exit While
                                 End If
 
@@ -79,7 +79,7 @@ Imports System.IO
                     End If
 
                     'Has the access entry been found or the file doesn't exist?
-                    If messageOnFailure = False And fileDoesntExist = False Then
+                    If entryFound = False And fileDoesntExist = False Then
 
                         'If the file is read only remove the read only flag so that the file can be written to.
                         If (File.GetAttributes(hostsfile) And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
